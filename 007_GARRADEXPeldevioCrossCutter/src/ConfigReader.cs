@@ -167,7 +167,7 @@ namespace GARRADEX.PeldevioCrossCutter
             object result = null;
             // OpenSubKey returns null for a missing key. That leaves result null, and the caller
             // moves on to the next location.
-            using (RegistryKey subKey = RegistryKey.OpenRemoteBaseKey(hive, System.Environment.MachineName).OpenSubKey(key))
+            using (RegistryKey subKey = RegistryKey.OpenBaseKey(hive, RegistryView.Default).OpenSubKey(key))
             {
                 if (subKey != null)
                 {
