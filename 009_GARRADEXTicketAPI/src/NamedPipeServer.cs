@@ -51,7 +51,7 @@ namespace GARRADEX.TicketAPI
         /// </summary>
         public void StartListening()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_35, string.Empty);
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerStart, string.Empty);
             WaitForConnection();
         }
 
@@ -60,7 +60,7 @@ namespace GARRADEX.TicketAPI
         /// </summary>
         public void StopListening()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_36, string.Empty);
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerStop, string.Empty);
 
             isStopped = true;
 
@@ -84,13 +84,13 @@ namespace GARRADEX.TicketAPI
             //Named Pipe stream generates IOException when calling its public methods after underlying stream is closed 
             try
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "Performing stream action");
+                Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "Performing stream action");
                 action(stream);
-                Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "Performed stream action");
+                Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "Performed stream action");
             }
             catch (IOException ex)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.EV_39, ex);
+                Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerCommError, ex);
                 try
                 {
                     stream.Close();
@@ -98,18 +98,18 @@ namespace GARRADEX.TicketAPI
                 }
                 catch (ObjectDisposedException exEx)
                 {
-                    Logger.LogData(TraceEventType.Verbose, EventId.EV_39, exEx);
+                    Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerCommError, exEx);
                 }
             }
             catch (ObjectDisposedException ex)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.EV_39, ex);
+                Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerCommError, ex);
             }
         }
 
         private void WaitForConnection()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "WaitForConnection");
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "WaitForConnection");
 
             try
             {
@@ -127,12 +127,12 @@ namespace GARRADEX.TicketAPI
             }
             catch (IOException ex)
             {
-                Logger.LogData(EventId.EV_39, "WaitForConnection - number of concurrent session exceeded", ex);
+                Logger.LogData(EventId.NamedPipeServerCommError, "WaitForConnection - number of concurrent session exceeded", ex);
                 return;
             }
             catch (Exception ex) //Catchall to make sure API does not crash during call
             {
-                Logger.LogData(EventId.EV_39, "WaitForConnection - unexpected exception thrown", ex);
+                Logger.LogData(EventId.NamedPipeServerCommError, "WaitForConnection - unexpected exception thrown", ex);
                 return;
             }
 
@@ -147,7 +147,7 @@ namespace GARRADEX.TicketAPI
             // connect while this one is served.
             WaitForConnection();
 
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "OnAcceptConnection");
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "OnAcceptConnection");
 
             var state = (NamedPipeState)result.AsyncState;
 
@@ -168,7 +168,7 @@ namespace GARRADEX.TicketAPI
 
         private void OnReadComplete(IAsyncResult result)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "OnReadComplete");
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "OnReadComplete");
 
             var state = (NamedPipeState)result.AsyncState;
 
@@ -216,7 +216,7 @@ namespace GARRADEX.TicketAPI
             }
             catch (Exception ex) //Catchall to make sure API does not crash during call
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.EV_39, ex);
+                Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerCommError, ex);
                 // Null makes the reply ErrorInternalError, so the client still receives a 4-byte
                 // answer.
                 WriteApiResult(null, state);
@@ -225,7 +225,7 @@ namespace GARRADEX.TicketAPI
 
         private void OnWriteComplete(IAsyncResult result)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_38, "OnWriteComplete");
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, "OnWriteComplete");
 
             var state = (NamedPipeState)result.AsyncState;
 
@@ -241,7 +241,7 @@ namespace GARRADEX.TicketAPI
 
         private void InvokeTicketServer(TicketApiCommand cmd, uint instance, NamedPipeState state, int arg)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.EV_38, string.Format(CultureInfo.InvariantCulture, "InvokeTicketServer - {0}:{1}", instance, cmd));
+            Logger.LogData(TraceEventType.Verbose, EventId.NamedPipeServerComm, string.Format(CultureInfo.InvariantCulture, "InvokeTicketServer - {0}:{1}", instance, cmd));
 
             switch (cmd)
             {
