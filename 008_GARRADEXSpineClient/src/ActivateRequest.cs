@@ -25,7 +25,7 @@ namespace GARRADEX.SpineClient
             this.appUrl = DefaultSettings.SpineClientActivateAppUrl;
             this.service = DefaultSettings.SpineClientActivateService;
             
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientActivateRequest, string.Format("ActivateRequest"));
+            Logger.LogData(TraceEventType.Verbose, EventId.ActivateRequestCreated, string.Format("ActivateRequest"));
         }
 
         public string Request

@@ -25,7 +25,7 @@ namespace GARRADEX.SpineClient
 
         public ActivateResponse(string response)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientActivateResponse, string.Format("ActivateResponse"));
+            Logger.LogData(TraceEventType.Verbose, EventId.ActivateResponseCreated, string.Format("ActivateResponse"));
 
             this.version = RegexHelper.GetNamedParameter(response, "gas_version");
             this.signature = RegexHelper.GetNamedParameter(response, "signature");

@@ -34,7 +34,7 @@ namespace GARRADEX.SpineClient
 
             if (string.IsNullOrEmpty(ip))
             {
-                Logger.LogData(TraceEventType.Warning, EventId.GASClientTransactErrorUnableToDetermineHostAddress, 
+                Logger.LogData(TraceEventType.Warning, EventId.DeviceIdGeneratorNoIpAddress, 
                     string.Format("No ipaddress could be determined for machine {0} via dns"
                     , hostName));
             }
@@ -51,7 +51,7 @@ namespace GARRADEX.SpineClient
             string deviceId = string.Empty;
             if (string.IsNullOrEmpty(macAddress))
             {
-                Logger.LogData(TraceEventType.Warning, EventId.GASClientTransactErrorUnableToDetermineMacAddress, string.Format("No mac address could be determined from network interfaces"));
+                Logger.LogData(TraceEventType.Warning, EventId.DeviceIdGeneratorNoMacAddress, string.Format("No mac address could be determined from network interfaces"));
             }
             else 
             {

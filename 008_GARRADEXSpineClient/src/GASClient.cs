@@ -24,7 +24,7 @@ namespace GARRADEX.SpineClient
         public ActivateResponse Activate()
         {
             Logger.LogData(TraceEventType.Verbose, EventId.GASClientActivate, "GASClient Activate");
-            Uri gasStartSSOUrl = new Uri(ConfigReader.GetString(ConfigurationKeys.IASGasStartSSOUrl));
+            Uri gasStartSSOUrl = new Uri(ConfigReader.GetString(ConfigurationKeys.ActivatePOSTURL));
             // A fresh id is created on every Activate and replaces any earlier one.
             sessionId = GenerateSessionId();
             ActivateRequest activateRequest = new ActivateRequest(sessionId);
@@ -36,7 +36,7 @@ namespace GARRADEX.SpineClient
 
         public ValidateResponse Authenticate(string authUrl, string challenge, string signature, string uid, string response)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientValidate, "GASClient Authenticate");
+            Logger.LogData(TraceEventType.Verbose, EventId.GASClientAuthenticate, "GASClient Authenticate");
             Uri gasValidateURL = new Uri(authUrl);
             ValidateRequest validateRequest = new ValidateRequest(sessionId, challenge, signature, uid, response);
 
@@ -48,7 +48,7 @@ namespace GARRADEX.SpineClient
         public SetRoleResponse SetRole(byte[] token, JobRole role, bool trainingMode)
         {
             Logger.LogData(TraceEventType.Verbose, EventId.GASClientSetRole, "GASClient SetRole");
-            SetRoleRequest setRoleRequest = new SetRoleRequest(ConfigReader.GetString(ConfigurationKeys.IASGasSetSessionUrl), token, role.Id, trainingMode ? "1" : "0");
+            SetRoleRequest setRoleRequest = new SetRoleRequest(ConfigReader.GetString(ConfigurationKeys.RoleSelectionGETPOSTURL), token, role.Id, trainingMode ? "1" : "0");
            
             string responseString = WebGetRequestResponse(setRoleRequest.Request);
             return new SetRoleResponse(responseString);
@@ -57,7 +57,7 @@ namespace GARRADEX.SpineClient
         public LogoutResponse LogOff(byte[] token, string uid)
         {
             Logger.LogData(TraceEventType.Verbose, EventId.GASClientLogOff, "GASClient LogOff");
-            Uri gasLogoutUrl = new Uri(ConfigReader.GetString(ConfigurationKeys.IASGasLogOutUrl));
+            Uri gasLogoutUrl = new Uri(ConfigReader.GetString(ConfigurationKeys.LogoffPOSTURL));
             LogoutRequest logoutRequest = new LogoutRequest(sessionId, token, uid);
             
             string responseString = WebPostRequestResponse(gasLogoutUrl, logoutRequest.Request);            
@@ -70,7 +70,7 @@ namespace GARRADEX.SpineClient
 
         private string WebPostRequestResponse(Uri uri, string postData)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientHttpPOST, "Http POST url: " + uri);
+            Logger.LogData(TraceEventType.Verbose, EventId.WebPostRequest, "Http POST url: " + uri);
             HttpWebRequest request = WebRequest.Create(uri) as HttpWebRequest;
             request.Method = "POST";
             // This counts characters, but StreamWriter writes UTF-8 bytes. The body must stay
@@ -111,7 +111,7 @@ namespace GARRADEX.SpineClient
         {
             // Only the part before '?' is logged, so query parameters never reach the log.
             string logUrl = requestString == null ? null : requestString.Split('?')[0];
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientHttpGET, "Http GET url: " + logUrl);
+            Logger.LogData(TraceEventType.Verbose, EventId.WebGetRequest, "Http GET url: " + logUrl);
             HttpWebRequest request = WebRequest.Create(requestString) as HttpWebRequest;
             request.Method = "GET";
 

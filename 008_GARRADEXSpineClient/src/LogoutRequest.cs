@@ -41,7 +41,7 @@ namespace GARRADEX.SpineClient
             this.deviceId = DeviceIdGenerator.GetDeviceId();
             this.service = DefaultSettings.SpineClientLogoutService;
             
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientLogoutRequest, string.Format("LogoutRequest"));
+            Logger.LogData(TraceEventType.Verbose, EventId.LogoutRequestCreated, string.Format("LogoutRequest"));
         }
     }
 }

@@ -30,7 +30,7 @@ namespace GARRADEX.SpineClient
         /// </summary>
         public LogoutResponse(string response)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientLogoutResponse, string.Format("LogoutResponse"));
+            Logger.LogData(TraceEventType.Verbose, EventId.LogoutResponseCreated, string.Format("LogoutResponse"));
 
             this.version = RegexHelper.GetNamedParameter(response, "gas_version");
             this.service = RegexHelper.GetNamedParameter(response, "service");

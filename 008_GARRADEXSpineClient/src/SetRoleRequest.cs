@@ -44,7 +44,7 @@ namespace GARRADEX.SpineClient
             this.gacVersion = VersionHelper.GetGacVersion();
             this.fallbackStatus = DefaultSettings.SpineClientSetRoleFallbackStatus;
 
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientSetRoleRequest, string.Format("SetRoleRequest"));
+            Logger.LogData(TraceEventType.Verbose, EventId.SetRoleRequestCreated, string.Format("SetRoleRequest"));
         }
     }
 }

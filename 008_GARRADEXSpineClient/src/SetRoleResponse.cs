@@ -36,7 +36,7 @@ namespace GARRADEX.SpineClient
 
         public SetRoleResponse(string response)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientSetRoleResponse, string.Format("SetRoleResponse"));
+            Logger.LogData(TraceEventType.Verbose, EventId.SetRoleResponseCreated, string.Format("SetRoleResponse"));
             Status = RegexHelper.GetXmlTagValue(response, "STATUS");
             LaunchUri = RegexHelper.GetXmlTagValue(response, "LAUNCH_URI");
             // '.' does not match newlines, so HTML content spanning several lines is not matched

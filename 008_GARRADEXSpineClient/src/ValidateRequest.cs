@@ -49,7 +49,7 @@ namespace GARRADEX.SpineClient
             this.appUrl = DefaultSettings.SpineClientValidateAppUrl;
             this.service = DefaultSettings.SpineClientValidateService;
 
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientValidateRequest, string.Format("ValidateRequest"));
+            Logger.LogData(TraceEventType.Verbose, EventId.ValidateRequestCreated, string.Format("ValidateRequest"));
         }
 
         /// <summary>

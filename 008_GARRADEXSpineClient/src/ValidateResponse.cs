@@ -160,7 +160,7 @@ namespace GARRADEX.SpineClient
 
         public ValidateResponse(string response)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GASClientValidateResponse, string.Format("ValidateResponse"));
+            Logger.LogData(TraceEventType.Verbose, EventId.ValidateResponseCreated, string.Format("ValidateResponse"));
             
              // The list is empty, never null, when no role matches.
              this.garradexJobRoles = RegexHelper.GetJobRoles(response);

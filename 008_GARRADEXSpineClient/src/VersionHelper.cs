@@ -12,7 +12,7 @@ namespace GARRADEX.SpineClient
         /// </summary>
         public static string GetGacVersion()
         {
-            string[] versions = ConfigReader.GetString(ConfigurationKeys.IASGasVersion).Split(".".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
+            string[] versions = ConfigReader.GetString(ConfigurationKeys.GACVersion).Split(".".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
 
             var spineClientVersion = Assembly.GetExecutingAssembly().GetName().Version;
 
