@@ -200,7 +200,11 @@ namespace GARRADEX.PeldevioCrossCutter
         /// This id stays apart from ConfigReaderGetConfigurationValue at 69 so that no existing
         /// number moves. A member added after it needs a comma after this line and the value 103.
         /// </summary>
-        ConfigReaderSetConfigurationValue = 102
+        ConfigReaderSetConfigurationValue = 102,
+        DebugGeneral = 103,
+        CertificateStoreAccessFail = 104,
+        ErrorSmartCardCertificateDelete = 105,
+        StateManagerInstallCertificateFailedLoad = 106
         #endregion
     }
 #pragma warning restore 1591
