@@ -17,7 +17,7 @@ namespace GARRADEX.SmartCardandCrypto
         {
             // Each entry is compared with X509Certificate2.IssuerName.Name, so it must be the full
             // distinguished name, formatted exactly as that property returns it.
-            issuerList = ConfigReader.GetStringArray(ConfigurationKeys.FilterbyIssuer);
+            issuerList = ConfigReader.GetStringArray(ConfigurationKeys.TrustedCertificateIssuers);
 
             // If the IssuerList contains one item which is '*', set it as null, as else logic in the Matches function will reject any
             // certificate whereas all certificates should return true when the identifier '*' is defined.

@@ -17,7 +17,7 @@ namespace GARRADEX.SmartCardandCrypto
         {
             try
             {
-                filterFlag = ConfigReader.GetString(ConfigurationKeys.FilterByUsage);
+                filterFlag = ConfigReader.GetString(ConfigurationKeys.CertificateFilterFlag);
                 // Enum.Parse accepts a flag name, a comma-separated list of names, or a number,
                 // and names are case-sensitive. For example, "DigitalSignature, NonRepudiation"
                 // parses to 0x80 | 0x40 = 0xC0.
@@ -25,7 +25,7 @@ namespace GARRADEX.SmartCardandCrypto
             }
             catch (System.ArgumentException ex)
             {
-                Logger.LogData(EventId.CertificateFilter, string.Format("SmartCardSigning FilterCertificates Could not parse config value {0} as a X509KeyUsageFlags", filterFlag), ex);
+                Logger.LogData(EventId.SmartCardSigningFilterCertificatesCouldNotParseCertFlag, string.Format("SmartCardSigning FilterCertificates Could not parse config value {0} as a X509KeyUsageFlags", filterFlag), ex);
             }
         }
 
@@ -69,7 +69,7 @@ namespace GARRADEX.SmartCardandCrypto
                         }
                         catch (System.ArgumentException ex)
                         {
-                            Logger.LogData(EventId.CertificateFilter, string.Format("SmartCardSigning FilterCertificates Could not parse config value {0} as a X509KeyUsageFlags", filterFlag), ex);
+                            Logger.LogData(EventId.SmartCardSigningFilterCertificatesCouldNotParseCertFlag, string.Format("SmartCardSigning FilterCertificates Could not parse config value {0} as a X509KeyUsageFlags", filterFlag), ex);
                         }
                     }
                 }

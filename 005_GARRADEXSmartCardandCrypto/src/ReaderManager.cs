@@ -64,7 +64,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         public void Listen()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, "ReaderManager Listen Start");
+            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, "ReaderManager Listen Start");
 
             isListening = true;
             // Poll interval in milliseconds. A reader that is plugged in or removed is noticed up
@@ -77,7 +77,7 @@ namespace GARRADEX.SmartCardandCrypto
             {
                 while (isListening)
                 {
-                    Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, string.Format("ReaderManager checking for changed hardware, next check in {0}ms", checkDelay));
+                    Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, string.Format("ReaderManager checking for changed hardware, next check in {0}ms", checkDelay));
 
                     #region Remove Unplugged Cards
 
@@ -96,7 +96,7 @@ namespace GARRADEX.SmartCardandCrypto
                         if (!allConnectedReaders.Contains(reader.ReaderName))
                         {
                             // Card has been Unplugged and Missed by a Card Removed event!
-                            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, string.Format("Removing Existing Card:{0} - not found in reader list", reader.DisplayName));
+                            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, string.Format("Removing Existing Card:{0} - not found in reader list", reader.DisplayName));
 
                             readersToRemove.Add(reader);
 
@@ -152,7 +152,7 @@ namespace GARRADEX.SmartCardandCrypto
                                 };
                             OnCardReaderInserted(this, args);
 
-                            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, string.Format("Created new SmartCardReader:{0}", existingReader.DisplayName));
+                            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, string.Format("Created new SmartCardReader:{0}", existingReader.DisplayName));
 
                             // The reader's Listen runs on a thread-pool thread, so events it
                             // raises arrive on that thread, not on the caller's.
@@ -171,19 +171,19 @@ namespace GARRADEX.SmartCardandCrypto
                 SmartCardReader.CloseSCardContext(ref context);
             }
 
-            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, "ReaderManager Listen End");
+            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, "ReaderManager Listen End");
         }
 
         public void StartListening()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderListening, "ReaderManager StartListening");
+            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStartListening, "ReaderManager StartListening");
 
             Listen();
         }
 
         public void StopListening()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardReaderStopListening, "ReaderManager StopListening");
+            Logger.LogData(TraceEventType.Verbose, EventId.SmartCardStopListening, "ReaderManager StopListening");
             isListening = false;
         }
 

@@ -201,7 +201,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         public void InitialiseSmartCard()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.TraceEntryExit, "SmartCard: InitialilseSmartcardCard");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialilseSmartcardCard, "SmartCard: InitialilseSmartcardCard");
             uint eventState = 0;
             try
             {
@@ -222,23 +222,23 @@ namespace GARRADEX.SmartCardandCrypto
             {
                 if (e.ErrorValue.Equals(SCard.SCardErrors.SCARD_E_NO_READERS_AVAILABLE))
                 {
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.softwareinfo, "SmartCard: No reader available when starting up");
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardNoReadersStart, "SmartCard: No reader available when starting up");
                 }
                 else
                 {
-                    Logger.LogData(EventId.softwareerror, string.Concat("SmartCard: Exception occurred when starting up Error Value: ", e.ErrorValue), e);
+                    Logger.LogData(EventId.SmartCardInitialiseSmartCardSmartCardExceptionStart, string.Concat("SmartCard: Exception occurred when starting up Error Value: ", e.ErrorValue), e);
                 }
                 previousState = EventType.CardReaderRemoved;
                 currentState = EventType.CardReaderRemoved;
             }
             catch (Exception ex)
             {
-                Logger.LogData(EventId.SmartCardInitialiseException, "SmartCard: Exception occurred when starting up", ex);
+                Logger.LogData(EventId.SmartCardInitialiseSmartCardGeneralExceptionStart, "SmartCard: Exception occurred when starting up", ex);
                 previousState = EventType.CardReaderRemoved;
                 currentState = EventType.CardReaderRemoved;
             }
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialised, "SmartCard: InitialiseSmartCard previous: " + previousState + " current: " + currentState);
-            timeout = ConfigReader.GetUInt32(ConfigurationKeys.SmartCardGetStateWaitTime) * 1000;
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardStarted, "SmartCard: InitialiseSmartCard previous: " + previousState + " current: " + currentState);
+            timeout = ConfigReader.GetUInt32(ConfigurationKeys.CardStateTimeOutInSeconds) * 1000;
         }
 
         /// <summary>
@@ -247,12 +247,12 @@ namespace GARRADEX.SmartCardandCrypto
         /// <param name="threadingStateInfo">The threading state info.</param>
         public void Listen(Object threadingStateInfo)
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.TraceEntryExit, "SmartCard: Listening Start");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardRunning, "SmartCard: Listening Start");
             while (listen)
             {
                 Poll();
             }
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.TraceEntryExit, "SmartCard: Listening End");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardRunning, "SmartCard: Listening End");
         }
 
         /// <summary>
@@ -262,7 +262,7 @@ namespace GARRADEX.SmartCardandCrypto
         {
             if (previousState != currentState)
             {
-                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardStateChanged, "SmartCard: InitialiseSmartCard previous: " + previousState + " current: " + currentState);
+                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardRunning, "SmartCard: InitialiseSmartCard previous: " + previousState + " current: " + currentState);
             }
             if (previousState.Equals(EventType.CardReaderRemoved))
             {
@@ -300,8 +300,8 @@ namespace GARRADEX.SmartCardandCrypto
                     Thread.Sleep(10000);
                 }
                 state = GetCardState(timeout, state);
-                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardStatus, String.Format("SmartCardReaderName: {0}", DisplayName));
-                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardStatus, String.Format("SmartCardState: {0}", SCard.DumpState(state)));
+                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardRunning, String.Format("SmartCardReaderName: {0}", DisplayName));
+                Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardRunning, String.Format("SmartCardState: {0}", SCard.DumpState(state)));
                 
                 if ((state & (uint)SCard.CardStates.STATE_CHANGED) != 0)
                 {
@@ -325,18 +325,18 @@ namespace GARRADEX.SmartCardandCrypto
             {
                 if (e.ErrorValue.Equals(SCard.SCardErrors.SCARD_E_NO_READERS_AVAILABLE))
                 {
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardStatus, "SmartCard: No reader available");
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInitialiseSmartCardNoReaders, "SmartCard: No reader available");
                     state = 0;
                 }
                 else
                 {
-                    Logger.LogData(EventId.softwarewarning, "SmartCard: SmartCardException occurred when getting state Error Value: " + e.ErrorValue, e);
+                    Logger.LogData(EventId.SmartCardInitialiseSmartCardSmartCardException, "SmartCard: SmartCardException occurred when getting state Error Value: " + e.ErrorValue, e);
                 }
                 currentState = EventType.CardReaderRemoved;
             }
             catch (Exception ex)
             {
-                Logger.LogData(EventId.SmartCardGetStateException, "SmartCard: Exception occurred when getting state", ex);
+                Logger.LogData(EventId.SmartCardInitialiseSmartCardGeneralException, "SmartCard: Exception occurred when getting state", ex);
                 currentState=EventType.CardReaderRemoved;
                 Thread.Sleep(10000);
             }
@@ -351,7 +351,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </returns>
         public IntPtr SelectSmartcardCertificate(IntPtr store)
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelectCertificateUnmanaged, "SmartCardSelectSmartcardCertificateUnmanaged");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelectSmartcardCertificateUnmanaged, "SmartCardSelectSmartcardCertificateUnmanaged");
             IntPtr pCertificate = IntPtr.Zero;
             pCertificate = Win32CryptoAPI.CertFindCertificateInStore(
                 store,
@@ -580,7 +580,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// <returns>true if the smartcard selection was a success</returns>
         public bool SelectSmartcard(IntPtr hSC)
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelect, "SmartCardSelectSmartcard");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelectSmartcard, "SmartCardSelectSmartcard");
             SCard.SCardErrors errorVal = SCard.SCardErrors.SCARD_S_SUCCESS;
             Win32CryptoAPI.OPENCARDNAME_EX openCardName = new Win32CryptoAPI.OPENCARDNAME_EX();
             openCardName.dwStructSize = Marshal.SizeOf(openCardName);
@@ -628,7 +628,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </returns>
         public X509Certificate2 SelectSmartcardCertificate(X509Store store)
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelectCertificateManaged, "SmartCardSelectSmartcardCertificateManaged");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSelectSmartcardCertificateManaged, "SmartCardSelectSmartcardCertificateManaged");
 
             IntPtr pCertContext = IntPtr.Zero;
             IntPtr storeHandle = IntPtr.Zero;
@@ -643,7 +643,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         private void OnCompleteSmartcardRemove()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardRemoved, "SmartCard: OnCompleteSmartcardRemove Listener:" + (CardRemovedEvent != null).ToString());
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardOnCompleteSmartcardRemove, "SmartCard: OnCompleteSmartcardRemove Listener:" + (CardRemovedEvent != null).ToString());
 
             if (CardRemovedEvent != null)
             {
@@ -658,7 +658,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         private void OnCompleteSmartcardInsert()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardInserted, "SmartCard: OnCompleteSmartcardInsert Listener:" + (CardInsertedEvent != null).ToString());
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardOnCompleteSmartcardInsert, "SmartCard: OnCompleteSmartcardInsert Listener:" + (CardInsertedEvent != null).ToString());
 
             if (CardInsertedEvent != null)
             {
@@ -673,7 +673,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         private void OnCompleteSmartcardReaderInsert()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardReaderInserted, "SmartCard: OnCompleteSmartcardReaderInsert Listener:" + (CardReaderInsertedEvent != null).ToString());
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardOnCompleteSmartcardReaderInsert, "SmartCard: OnCompleteSmartcardReaderInsert Listener:" + (CardReaderInsertedEvent != null).ToString());
 
             if (CardReaderInsertedEvent != null)
             {
@@ -688,7 +688,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </summary>
         private void OnCompleteSmartcardReaderRemove()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardReaderRemoved, "SmartCard: OnCompleteSmartcardReaderRemove Listener:" + (CardReaderRemovedEvent != null).ToString());
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardOnCompleteSmartcardReaderRemove, "SmartCard: OnCompleteSmartcardReaderRemove Listener:" + (CardReaderRemovedEvent != null).ToString());
 
             if (CardReaderRemovedEvent != null)
             {
@@ -708,7 +708,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// </returns>
         private uint GetCardState(uint timeout, uint currState)
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardState, "SmartCardGetCardState");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetCardState, "SmartCardGetCardState");
             uint eventState = 0;
             IntPtr hSC = IntPtr.Zero;
             SCard.SCardErrors errorVal = SCard.SCardErrors.SCARD_S_SUCCESS;
@@ -721,22 +721,22 @@ namespace GARRADEX.SmartCardandCrypto
                 }
                 if (currState != cardstate.dwCurrentState)
                 {
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardState, String.Format("SmartCardGetCardStatecurrentState overwritten with {0:x}", currState));
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetCardState, String.Format("SmartCardGetCardStatecurrentState overwritten with {0:x}", currState));
                     cardstate.dwCurrentState = currState;
                 }
                 errorVal = SCard.SCardGetStatusChange(hSC, timeout, ref cardstate, 1);
                 if (SCard.SCardErrors.SCARD_S_SUCCESS == errorVal)
                 {
                     eventState = cardstate.dwEventState;
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardState, String.Format("SmartCardGetCardStategot state: 0x{0:x}", eventState));
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetCardState, String.Format("SmartCardGetCardStategot state: 0x{0:x}", eventState));
                 }
                 else if (SCard.SCardErrors.SCARD_E_TIMEOUT == errorVal)
                 {
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardState, String.Format("SmartCardGetCardStateTIMED-OUT ", eventState));
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetCardState, String.Format("SmartCardGetCardStateTIMED-OUT ", eventState));
                 }
                 else
                 {
-                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardState, String.Format("SmartCardGetCardStateError ", errorVal));
+                    Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetCardState, String.Format("SmartCardGetCardStateError ", errorVal));
                     throw new SmartCardException(errorVal.ToString(), errorVal);
                 }
             }
@@ -806,7 +806,7 @@ namespace GARRADEX.SmartCardandCrypto
         /// <returns>The smart card context</returns>
         internal static IntPtr GetSCardContext()
         {
-            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardSCardContext, "SmartCardGetSCardContext");
+            Logger.LogData(System.Diagnostics.TraceEventType.Verbose, EventId.SmartCardGetSCardContext, "SmartCardGetSCardContext");
             SCard.SCardErrors errorVal = SCard.SCardErrors.SCARD_S_SUCCESS;
             IntPtr hSC = IntPtr.Zero; // Handle to the smartcard context  
             errorVal = SCard.SCardEstablishContext(SCard.SCardScope.SCARD_SCOPE_USER, IntPtr.Zero, IntPtr.Zero, ref hSC);

@@ -6,7 +6,7 @@ using System.Security.Cryptography.X509Certificates;		// X509Certificates
 using System.Security.Cryptography.Pkcs;					// ContentInfo, SignedCms, CmsSigner
 using System.Text.RegularExpressions;                       // RegEx
 using GARRADEX.PeldevioCrossCutter;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 
 namespace GARRADEX.SmartCardandCrypto
   {

@@ -23,6 +23,10 @@ namespace GARRADEX.SmartCardandCrypto
     // Telegraph and Telephone Consultative Committee (CCITT). 
     public const String szOID_OIWSEC_sha1 = "1.3.14.3.2.26";
 
+    public const uint X509_ASN_ENCODING = 0x00000001;
+    public const uint PKCS_7_ASN_ENCODING = 0x00010000;
+    public const uint CERT_FIND_ANY = 0;
+
     #endregion
 
     #region Unsafe CryptoAPI Functions
