@@ -55,8 +55,8 @@ namespace GARRADEX.PeldevioIdentityAgent
     /// </summary>
     public AppTimers()
     {
-      this.IdleWaitPeriod = ConfigReader.GetInt32(ConfigurationKeys.IdleTimeWaitPeriodSeconds);
-      this.IdleSleepInterval = ConfigReader.GetTimeSpan(ConfigurationKeys.IdleTimeSleepInterval);
+      this.IdleWaitPeriod = ConfigReader.GetInt32(ConfigurationKeys.IdleWaitPeriodInSeconds);
+      this.IdleSleepInterval = ConfigReader.GetTimeSpan(ConfigurationKeys.IdleSleepIntervalInSeconds);
     }
 
     /// <summary>
@@ -145,7 +145,7 @@ namespace GARRADEX.PeldevioIdentityAgent
       if (this.IdleStateChanged != null)
       {
         const string message = "The system idle has changing the idle state to {0}";
-        Logger.LogData(TraceEventType.Information, EventId.AppTimer_ZeroTime, string.Format(message, newState));
+        Logger.LogData(TraceEventType.Information, EventId.IdleTimeElapsed, string.Format(message, newState));
 
         this.IdleStateChanged(this, new IdleStateChangedEventArgs(this.isIdle));
       }
@@ -156,7 +156,7 @@ namespace GARRADEX.PeldevioIdentityAgent
       if (idleTime > this.IdleWaitPeriod && this.IdlePeriodOver != null)
       {
         const string message = "The system has been idle for {0} seconds";
-        Logger.LogData(TraceEventType.Information, EventId.AppTimer_ZeroTime, string.Format(message, idleTime));
+        Logger.LogData(TraceEventType.Information, EventId.IdleTimeElapsed, string.Format(message, idleTime));
 
         // Stopped before raising, so later ticks do not raise the event again. With IdleWaitPeriod
         // 300, it fires on the first tick at 301 seconds or more.

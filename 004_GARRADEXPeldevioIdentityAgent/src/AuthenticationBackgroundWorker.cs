@@ -11,7 +11,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Security.Principal;
 using System.Windows.Forms;
 using GARRADEX.PeldevioCrossCutter;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 using GARRADEX.SmartCardandCrypto;
 using GARRADEX.SpineClient;
 using GARRADEX.SpineClient.Structures;
@@ -94,7 +94,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         this.StateManager.ApplicationInitiated = false;
 
         // Heal runs only when RepairPIV is configured, and only while pinSecure is still set.
-        if (ConfigReader.GetBool(ConfigurationKeys.RepairPIV))
+        if (ConfigReader.GetBool(ConfigurationKeys.CardHealingEnabled))
           StartCardHeal();
       }
     }
@@ -177,7 +177,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
     /// <summary>Prepares data to be sent back</summary>
     private void BackgroundWorker_DoWork(object sender, DoWorkEventArgs e) {
-      Logger.LogData(TraceEventType.Verbose, EventId.Generic_Detail, "StateManagerbackgroundWorker_DoWork");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerPerformBackgroundValidation, "StateManagerbackgroundWorker_DoWork");
       var worker = sender as BackgroundWorker;
       var pinEnteredEventArgs = (PinEnteredEventArgs)e.Argument;
       var currentSlave = Slave;
@@ -204,7 +204,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         }
       }
       catch (SmartCardException ex) {
-        Logger.LogData(EventId.SetSmartCardPinFailed, "Exeptionoccurredwhen setting pin", ex);
+        Logger.LogData(EventId.StateManagerWebAuthenticatePinFailure, "Exeptionoccurredwhen setting pin", ex);
         // Cancel has no effect once the exception is rethrown. BackgroundWorker reports it as
         // Error with Cancelled false, so HandleBackgroundError runs.
         e.Cancel = true;
@@ -308,13 +308,13 @@ namespace GARRADEX.PeldevioIdentityAgent
       else {
         // Thrown rather than cancelled, so the user sees the generic PIN form error.
         Exception ex = new Exception("Novalidcertificates were found in the SmartCard");
-        Logger.LogData(EventId.CertificateNotFound, "Novalidcertificates were found in the SmartCard", ex);
+        Logger.LogData(EventId.SmartCardNoValidCertificatesFound, "Novalidcertificates were found in the SmartCard", ex);
         throw ex;
       }
     }
 
     private void BackgroundWorker_ProgressChanged(object sender, ProgressChangedEventArgs e) {
-      Logger.LogData(TraceEventType.Verbose, EventId.Generic_Detail, "StateManagerbackgroundWorker_ProgressChanged");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerPerformBackgroundValidation, "StateManagerbackgroundWorker_ProgressChanged");
       // BackgroundWorker raises ProgressChanged on the thread that started it, which lets the form
       // be updated here.
       this.StateManager.progressForm.Progress = e.ProgressPercentage;
@@ -322,7 +322,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
     /// <summary>Processes return value from work done in the background</summary>
     private void BackgroundWorker_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e) {
-      Logger.LogData(TraceEventType.Verbose, EventId.Generic_Detail, "StateManagerbackgroundWorker_RunWorkerCompleted");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerPerformBackgroundValidation, "StateManagerbackgroundWorker_RunWorkerCompleted");
       this.StateManager.progressForm.Hide();
 
       // Cancelled runs show nothing, but BackgroundWorkFinished is raised in every case.
@@ -345,7 +345,7 @@ namespace GARRADEX.PeldevioIdentityAgent
       if (ex is SmartCardException) {
         var smartCardException = ex as SmartCardException;
 
-        Logger.LogData(EventId.WebAuthenticateSmartCardFail, "SmartCardExceptionoccurredduring WebAuthenticate", smartCardException);
+        Logger.LogData(EventId.StateManagerWebAuthenticatePinFailure, "SmartCardExceptionoccurredduring WebAuthenticate", smartCardException);
 
         var friendlyError = SmartCardReader.GetFriendlySCardError(smartCardException.ErrorValue);
 
@@ -358,7 +358,7 @@ namespace GARRADEX.PeldevioIdentityAgent
           });
       }
       else {
-        Logger.LogData(EventId.WebAuthenticateGenericFail, "Exceptionoccurredduring WebAuthenticate", ex);
+        Logger.LogData(EventId.StateManagerWebAuthenticateError, "Exceptionoccurredduring WebAuthenticate", ex);
         this.StateManager.ExecuteOnUi(StateManager.pinForm, () => {
             this.StateManager.pinForm.ShowWithError(UserInterfaceStrings.SmartCardGenericProblem);
           });
@@ -414,7 +414,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
             // With an empty role list the session continues on a null role unless NoJobTitlesAllow
             // is true.
-            if (ConfigReader.GetBool(ConfigurationKeys.NoJobTitlesAllow)) {
+            if (ConfigReader.GetBool(ConfigurationKeys.NoRolesLogoff)) {
               this.StateManager.LogOff(true, true);
 
               this.StateManager.notificationArea.NotifyUser(
@@ -446,16 +446,16 @@ namespace GARRADEX.PeldevioIdentityAgent
       // Forced when ErrorCode is non-empty or the Proceed button is set. Logoff follows in both
       // cases; the redirect happens only for RedirectToNewService. A true result tells the caller
       // to skip roles.
-      Logger.LogData(TraceEventType.Verbose, EventId.EvergreenCheckMustShowUpdateRequired, "StateManagerCheckMustShowUpdateRequired");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCheckMustUpdateRequired, "StateManagerCheckMustShowUpdateRequired");
       var forceUpdate = false;
 
-      if (!string.IsNullOrEmpty(validateResponse.ErrorCode) || validateResponse.PostAuthButtonShow == ValidateResponse.PostAuthButtons.PostAuth_Proceed) {
+      if (!string.IsNullOrEmpty(validateResponse.ErrorCode) || validateResponse.PostAuthButtonShow == ValidateResponse.PostAuthButtons.Ok) {
         this.StateManager.PromptForUpdate(validateResponse, true);
         forceUpdate = true;
       }
 
       if (forceUpdate) {
-        if (validateResponse.PostAuthStateValue == ValidateResponse.PostAuthState.PostAuth_RedirectToNewService) {
+        if (validateResponse.PostAuthStateValue == ValidateResponse.PostAuthState.Force) {
           this.StateManager.RedirectToUpdateApplication(validateResponse);
         }
 
@@ -470,9 +470,9 @@ namespace GARRADEX.PeldevioIdentityAgent
     /// <remarks>There extra code required for this cases is separated from the essential update code</remarks>
     private void CheckShouldShowUpdateRequired(ValidateResponse validateResponse) {
       // Runs from SetRole, so an optional update is offered only after a role is set.
-      Logger.LogData(TraceEventType.Verbose, EventId.EvergreenCheckShouldShowUpdateRequired, "StateManagerCheckShouldShowUpdateRequired");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCheckShouldUpdateRequired, "StateManagerCheckShouldShowUpdateRequired");
 
-      if (validateResponse.PostAuthButtonShow == ValidateResponse.PostAuthButtons.PostAuth_Optional) {
+      if (validateResponse.PostAuthButtonShow == ValidateResponse.PostAuthButtons.YesNo) {
         var updateYes = this.StateManager.PromptForUpdate(validateResponse, false);
 
         if (updateYes) {
@@ -491,14 +491,14 @@ namespace GARRADEX.PeldevioIdentityAgent
     }
 
     private ActivateResponse WebActivate() {
-      Logger.LogData(TraceEventType.Verbose, EventId.WebActivateGeneral, "StateManagerWebActivate");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebActivate, "StateManagerWebActivate");
       ActivateResponse response = null;
 
       try {
         response = Slave.spineClient.Activate();
       }
       catch (Exception ex) {
-        Logger.LogData(EventId.WebActivateError, "StateManagerWebActivateError occurred when activating", ex);
+        Logger.LogData(EventId.StateManagerWebActivateError, "StateManagerWebActivateError occurred when activating", ex);
         SetErrorState(ex);
       }
 
@@ -506,7 +506,7 @@ namespace GARRADEX.PeldevioIdentityAgent
     }
 
     private ValidateResponse WebAuthenticate(string signedData) {
-      Logger.LogData(TraceEventType.Verbose, EventId.WebActivateGeneral, "StateManagerWebAuthenticate");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebActivate, "StateManagerWebAuthenticate");
       ValidateResponse response = null;
 
       try {
@@ -529,7 +529,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         this.StateManager.NotifyUserInDebug(ToolTipIcon.Info, UserInterfaceStrings.AppTitle, UserInterfaceStrings.Authenticated);
       }
       catch (Exception ex) {
-        Logger.LogData(EventId.WebAuthenticateError, "StateManagerWebAuthenticateError occurred when authenticating", ex);
+        Logger.LogData(EventId.StateManagerWebAuthenticateError, "StateManagerWebAuthenticateError occurred when authenticating", ex);
         SetErrorState(ex);
       }
 
@@ -537,10 +537,10 @@ namespace GARRADEX.PeldevioIdentityAgent
     }
 
     private void WebSetRole(JobRole role, byte[] ticket, bool trainingMode) {
-      Logger.LogData(TraceEventType.Verbose, EventId.WebSetRoleGeneral, "StateManagerWebSetRole");
+      Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebSetRole, "StateManagerWebSetRole");
 
       if (role == null)
-        Logger.LogData(TraceEventType.Verbose, EventId.WebSetRoleGeneral, "StateManagerWebSetRolewith an empty role");
+        Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebSetRole, "StateManagerWebSetRolewith an empty role");
 
       // Set before the call, so it stays set even if the service call fails.
       this.StateManager.selectedRole = role;
@@ -549,7 +549,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         Slave.SetRole(role, ticket, trainingMode);
       }
       catch (Exception ex) {
-        Logger.LogData(EventId.WebSetRoleError, "StateManagerWebSetRoleError occurred when setting role", ex);
+        Logger.LogData(EventId.StateManagerWebSetRoleError, "StateManagerWebSetRoleError occurred when setting role", ex);
         Slave.LogOff();
         SetErrorState(ex);
       }

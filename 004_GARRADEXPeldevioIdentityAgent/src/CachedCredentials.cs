@@ -287,7 +287,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
             // Config is read once, here; a changed value needs a new instance. Timer.Interval
             // throws ArgumentException for zero or less.
-            requestTwoFactor.Interval = GetInterval(0, ConfigReader.GetInt32(ConfigurationKeys.CacheTwoFactorTimeInHours), 0);
+            requestTwoFactor.Interval = GetInterval(0, ConfigReader.GetInt32(ConfigurationKeys.PersistenceRepresentTwofactorIntervalInMinutes), 0);
             // The two-factor cycle runs from construction; the PIN cycle waits for StartTimers.
             requestTwoFactor.Start();
 
@@ -296,17 +296,17 @@ namespace GARRADEX.PeldevioIdentityAgent
 
             // Response windows are only started by the request handlers, never by StartTimers.
             requireTwoFactorResponse.Interval =
-                GetInterval(0, 0, ConfigReader.GetInt32(ConfigurationKeys.CacheTwoFactorTimeInSeconds));
+                GetInterval(0, 0, ConfigReader.GetInt32(ConfigurationKeys.TimeToShowTwofactorReauthenticationInSeconds));
 
 
             requirePinEntryResponse.Elapsed +=
                 new ElapsedEventHandler(RequirePinEntryResponseElapsed);
 
             requirePinEntryResponse.Interval =
-                GetInterval(0, 0, ConfigReader.GetInt32(ConfigurationKeys.CachePinTimeInSeconds));
+                GetInterval(0, 0, ConfigReader.GetInt32(ConfigurationKeys.TimeToShowReauthenticationInSeconds));
 
             requestPinEntry.Elapsed += new ElapsedEventHandler(RequestPinEntryElapsed);
-            requestPinEntry.Interval = GetInterval(0, ConfigReader.GetInt32(ConfigurationKeys.CachePinTimeInHours), 0);
+            requestPinEntry.Interval = GetInterval(0, ConfigReader.GetInt32(ConfigurationKeys.PersistenceRepresentIntervalInMinutes), 0);
         }
 
         /// <summary>

@@ -2,7 +2,7 @@ using System;
 using System.Runtime.InteropServices;
 using System.Security;
 using GARRADEX.PeldevioCrossCutter;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 
 namespace GARRADEX.PeldevioIdentityAgent
 {
@@ -39,7 +39,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             // called.
             if (Stub)
             {
-                StaticLog.Log(MessageType.Info, "Card Management: Stub module, returning false (no repair needed).");
+                StaticLog.Log(MessageType.Information, "Card Management: Stub module, returning false (no repair needed).");
                 // false means the card needs no repair; the PIN is not read.
                 return false;
             }
@@ -52,7 +52,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         {
             if (Stub)
             {
-                StaticLog.Log(MessageType.Info, "Card Management: Stub module, returning true (repair successful).");
+                StaticLog.Log(MessageType.Information, "Card Management: Stub module, returning true (repair successful).");
                 return 0; // Return 0 as success
             }
         }

@@ -5,7 +5,7 @@ using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using GARRADEX.PeldevioIdentityAgent.Resources;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 using GARRADEX.PeldevioCrossCutter;
 
 namespace GARRADEX.PeldevioIdentityAgent
@@ -80,12 +80,12 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         private void UpdateBalloon(ToolTipIcon icon, string title, string text)
         {
-            StaticLog.Log(MessageType.Debug, "NotifyIcon: ({0}): {1}", icon, text);
+            StaticLog.Log(MessageType.Verbose, "NotifyIcon: ({0}): {1}", icon, text);
             niState.BalloonTipIcon = icon;
             niState.BalloonTipTitle = title;
             niState.BalloonTipText = text;
-            // The duration is read from config in milliseconds on every notice.
-            niState.ShowBalloonTip(ConfigReader.GetInt32(ConfigurationKeys.ShowBalloonTipDurationMS));
+            // The duration is read from config in seconds on every notice.
+            niState.ShowBalloonTip(ConfigReader.GetInt32(ConfigurationKeys.ToolTipDurationInSeconds) * 1000);
         }
 
         private void TsmLogOff_Click(object sender, EventArgs e)
@@ -233,7 +233,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             this.niState.ContextMenuStrip = this.cmsNotificationMenuItems;
             this.niState.Icon = ((System.Drawing.Icon)(resources.GetObject("disconnected_garradex")));
             this.niState.Visible = true;
-            this.niState.Click += new System.EventHandler(this.NiState_Click);
+            this.niState.MouseClick += new System.Windows.Forms.MouseEventHandler(this.NiState_Click);
             this.cmsNotificationMenuItems.ResumeLayout(false);
         }
         #endregion

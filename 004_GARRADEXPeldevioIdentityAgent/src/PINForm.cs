@@ -88,7 +88,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         {
             // The family name and size come from config, and the integer size is widened to the
             // float point size Font expects.
-            Font largeFont = new Font(ConfigReader.GetString(ConfigurationKeys.FormTitleFont), ConfigReader.GetInt32(ConfigurationKeys.FormTitleFontLargeSize));
+            Font largeFont = new Font(ConfigReader.GetString(ConfigurationKeys.TitleFontName), ConfigReader.GetInt32(ConfigurationKeys.TitleFontSize));
             labelMainCaption.Font = largeFont;
             // Keeps the caption aligned with appRequestPanel, which is also placed at x=90.
             labelMainCaption.Left = 90;
@@ -108,10 +108,10 @@ namespace GARRADEX.PeldevioIdentityAgent
         /// </summary>
         private void SetPersistanceMode()
         {
-            if (ConfigReader.GetBool(ConfigurationKeys.AllowPinPersist))
+            if (ConfigReader.GetBool(ConfigurationKeys.EnablePersistenceOption))
             {
                 checkBoxCacheCredentials.Visible = true;
-                checkBoxCacheCredentials.Checked = ConfigReader.GetBool(ConfigurationKeys.PersistPIN);
+                checkBoxCacheCredentials.Checked = ConfigReader.GetBool(ConfigurationKeys.PersistenceCredentials);
             }
             else
                 checkBoxCacheCredentials.Visible = false;
@@ -121,7 +121,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         private void SetTrainingMode()
         {
-            if (ConfigReader.GetBool(ConfigurationKeys.AllowTrainingMode))
+            if (ConfigReader.GetBool(ConfigurationKeys.EnableTrainingOption))
             {
                 checkBoxTrainingMode.Visible = true;
                 toolTip1.SetToolTip(btnOK, UserInterfaceStrings.PinFormOKToolTipTraining);
@@ -322,9 +322,8 @@ namespace GARRADEX.PeldevioIdentityAgent
             if (string.IsNullOrEmpty(pin))
             {
                 toolTip1.ToolTipTitle = UserInterfaceStrings.AppTitle;
-                // ToolTip.Show takes its duration in milliseconds, so WarningFlashTime is read as
-                // milliseconds.
-                toolTip1.Show(UserInterfaceStrings.PinNotEntered, txtPin, ConfigReader.GetInt32(ConfigurationKeys.WarningFlashTime));
+                // ToolTip.Show takes its duration in milliseconds; the setting is in seconds.
+                toolTip1.Show(UserInterfaceStrings.PinNotEntered, txtPin, ConfigReader.GetInt32(ConfigurationKeys.ToolTipDurationInSeconds) * 1000);
                 return;
             }
 
@@ -406,15 +405,15 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         private void linkLabelTermsAndConditions_LinkClicked(object sender, LinkLabelLinkClickedEventArgs e)
         {
-            string underlyingLink = ConfigReader.GetString(ConfigurationKeys.LinkTextUrl);
+            string underlyingLink = ConfigReader.GetString(ConfigurationKeys.TermsAndConditionsURL);
 
-            StateManager.LaunchURI(underlyingLink, ConfigurationKeys.TermsAndConditionsTimeout);
+            StateManager.LaunchURI(underlyingLink, ConfigurationKeys.LaunchURIPathDefault);
         }
 
         private void checkBoxCacheCredentials_CheckedChanged(object sender, EventArgs e)
         {
             // The choice is saved as soon as the box is toggled, not when OK is pressed.
-            ConfigReader.Set(ConfigurationKeys.PersistPIN, ((CheckBox)sender).Checked);
+            ConfigReader.Set(ConfigurationKeys.PersistenceCredentials, ((CheckBox)sender).Checked);
         }
 
         #region Windows Form Designer generated code

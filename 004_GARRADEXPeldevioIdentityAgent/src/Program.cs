@@ -39,7 +39,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             Logger.Initialise();
             // The logger is initialised before the try block so that failures during startup can
             // still be recorded.
-            Logger.LogData(TraceEventType.Verbose, EventId.ApplicationStarting, "PeldevioIdentityAgent Starting up");
+            Logger.LogData(TraceEventType.Verbose, EventId.PeldevioIdentityAgentStartup, "PeldevioIdentityAgent Starting up");
 
             try
             {
@@ -77,10 +77,10 @@ namespace GARRADEX.PeldevioIdentityAgent
             {
                 // Exceptions that escape startup or the message loop are logged here, and then
                 // Main returns normally.
-                Logger.LogData(EventId.ApplicationUnhandledException, "Exception occured when running", ex);
+                Logger.LogData(EventId.PeldevioIdentityAgentExceptionRunning, "Exception occured when running", ex);
             }
 
-            Logger.LogData(TraceEventType.Verbose, EventId.ApplicationStopping, "PeldevioIdentityAgent Stopping");
+            Logger.LogData(TraceEventType.Verbose, EventId.PeldevioIdentityAgentStopping, "PeldevioIdentityAgent Stopping");
         }
 
         /// <summary>
@@ -97,7 +97,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                 sm.Dispose();
             }
 
-            Logger.LogData(TraceEventType.Information, EventId.ApplicationApplicationExit, "Application Exited");
+            Logger.LogData(TraceEventType.Information, EventId.PeldevioIdentityAgentStopping, "Application Exited");
         }
 
         /// <summary>
@@ -117,7 +117,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                 }
                 else
                 {
-                    Logger.LogData(TraceEventType.Critical, EventId.ApplicationUnhandledException, String.Format(CultureInfo.InvariantCulture, "AppDomain Exception occured when running: {0}", (e.ExceptionObject != null && e.ExceptionObject is Exception) ? Logger.GetFormattedException(e.ExceptionObject as Exception, false) : "<null>"));
+                    Logger.LogData(TraceEventType.Critical, EventId.PeldevioIdentityAgentExceptionRunning, String.Format(CultureInfo.InvariantCulture, "AppDomain Exception occured when running: {0}", (e.ExceptionObject != null && e.ExceptionObject is Exception) ? Logger.GetFormattedException(e.ExceptionObject as Exception, false) : "<null>"));
                 }
             }
             catch (Exception)
@@ -138,7 +138,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                 }
                 else
                 {
-                    Logger.LogData(EventId.ApplicationUnhandledException, "Thread Exception occured when running", e.Exception);
+                    Logger.LogData(EventId.PeldevioIdentityAgentExceptionRunning, "Thread Exception occured when running", e.Exception);
                 }
             }
             catch (Exception)

@@ -24,7 +24,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         {
             get
             {
-                return ConfigReader.GetTimeSpan(ConfigurationKeys.LoginTotalIdleTime);
+                return ConfigReader.GetTimeSpan(ConfigurationKeys.IdleSleepIntervalInSeconds);
             }
         }
 
@@ -49,7 +49,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         void timer_Elapsed(object sender, ElapsedEventArgs e) {
             // Compared with DateTime.Now, so expiryTime is read as local time.
             if (DateTime.Now > _expiryTime) {
-                Logger.LogData(TraceEventType.Information, EventId.InformationGeneral, string.Format("Session has expired at : {0}", _expiryTime.ToLocalTime().ToString("F", Constants.DateFormatProvider)));
+                Logger.LogData(TraceEventType.Information, EventId.SessionElapsed, string.Format("Session has expired at : {0}", _expiryTime.ToLocalTime().ToString("F", Constants.DateFormatProvider)));
                 timer.Stop();
                 if (SessionExpired != null) {
                     // The sender passed on is the inner timer, not this object.

@@ -1,5 +1,5 @@
 using GARRADEX.PeldevioCrossCutter;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 using GARRADEX.PeldevioIdentityAgent.UI;
 using GARRADEX.PeldevioIdentityAgent.UI.StatusForm;
 using GARRADEX.SmartCardandCrypto;
@@ -30,7 +30,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             // TicketManager. The injecting constructor later replaces both.
             TicketApi = new NamedPipeServer(ticketManager);
             dialogHook = new SmartCardDialogHook();
-            foreach (var label in ConfigReader.GetStringArray(ConfigurationKeys.AddSmartcardDialogWindowLabel)) 
+            foreach (var label in ConfigReader.GetStringArray(ConfigurationKeys.SmartCardDialogPromptTitles)) 
                 dialogHook.AddWindowLabel(label);
             // Capturing starts at construction, before Start, for every label listed in
             // configuration.
@@ -161,7 +161,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         /// </summary>
         public void Start()
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.StateManagerStart, "StateManagerStart");
+            Logger.LogData(TraceEventType.Verbose, EventId.StateManagerStarting, "StateManagerStart");
 
             // Reading Handle creates the PIN form's window on the calling thread. Later
             // ExecuteOnUi calls from reader and pipe threads marshal onto that thread. Without a
@@ -368,11 +368,11 @@ namespace GARRADEX.PeldevioIdentityAgent
             {                
                 if (ticketManager.Ticket == null)
                 {
-                    Logger.LogData(TraceEventType.Verbose, EventId.StateManagerLogOffFailedNoTicket, "StateManager.LogOff could not be performed as there is no ticket");
+                    Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebLogOffNoTicket, "StateManager.LogOff could not be performed as there is no ticket");
                 }
                 if (uid == null)
                 {
-                    Logger.LogData(TraceEventType.Verbose, EventId.StateManagerLogOffFailedNoUid, "StateManager.LogOff could not be performed as there is no uid from the SmartCard");
+                    Logger.LogData(TraceEventType.Verbose, EventId.StateManagerWebLogOffNoUid, "StateManager.LogOff could not be performed as there is no uid from the SmartCard");
                 }
                 if (slaves != null)
                 {
@@ -413,7 +413,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             catch (Exception ex)
             {
                 //should get the message from the server in the detail argument so logging it will show the message from the server
-                Logger.LogData(EventId.StateManagerLogOffException, "StateManager.LogOff Error occurred when logging off the spine", ex);                                                          
+                Logger.LogData(EventId.StateManagerWebLogOffError, "StateManager.LogOff Error occurred when logging off the spine", ex);                                                          
                 SetErrorState(ex);
                 //cannot throw up exception as the webservice is still connected
                 //this at the moment is acceptable as I want all the thread running the webservice callback when it returns from the web service.
@@ -477,7 +477,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             if (notificationArea != null) notificationArea.Dispose();
             if (dialogHook != null) dialogHook.Dispose();
 
-            Logger.LogData(TraceEventType.Verbose, EventId.StateManagerNotificationAreaApplicationExiting, "StateManagernotificationArea_ApplicationExiting");
+            Logger.LogData(TraceEventType.Verbose, EventId.NotificationAreaApplicationExiting, "StateManagernotificationArea_ApplicationExiting");
         }
 
         void NotifyUserofCurrentState()
@@ -597,22 +597,22 @@ namespace GARRADEX.PeldevioIdentityAgent
             // raised.
             if (validateResponse == null)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationFailedNoInput, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no validate response");
+                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationNoValidateResponse, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no validate response");
                 return;
             }
             if (validateResponse.SspUrl == null)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationFailedNoSSP, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no Ssp Url in the validate response");
+                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationNoSspUrl, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no Ssp Url in the validate response");
                 return;
             }
             if (validateResponse.EncryptedSsoTicket == null)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationFailedNoTicket, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no ticket");
+                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationNoTicket, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no ticket");
                 return;
             }
             if (uid == null)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationFailedNoUid, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no uid from the SmartCard");
+                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerRedirectToUpdateApplicationNoUid, "StateManagerRedirectToUpdateApplicationcould not be performed as there is no uid from the SmartCard");
                 return;
             }
 
@@ -634,7 +634,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                                                     "<UUID>",
                                                     uuidEscapedString);
 
-            LaunchURI(fullUrl, ConfigurationKeys.PostSpineAuthenticationBrowserCommandPath);
+            LaunchURI(fullUrl, ConfigurationKeys.LaunchURIPathCertExpiry);
         }
 
         internal static void LaunchURI(string uri, ConfigurationKeys configType)
@@ -664,11 +664,11 @@ namespace GARRADEX.PeldevioIdentityAgent
                 // Methods are case-insensitive. "none" launches nothing, "files" takes a semicolon
                 // list and "directory" takes every file beneath the folder. Any other value
                 // launches nothing.
-                var method = ConfigReader.GetString(ConfigurationKeys.LauncherMethod).ToLower();
+                var method = ConfigReader.GetString(ConfigurationKeys.LaunchAppsType).ToLower();
                 if (!method.Equals("none"))
                 {
                     var files = new string[0];
-                    var launchTarget = Environment.ExpandEnvironmentVariables(ConfigReader.GetString(ConfigurationKeys.LauncherTarget));                   
+                    var launchTarget = Environment.ExpandEnvironmentVariables(ConfigReader.GetString(ConfigurationKeys.LaunchAppsPath));                   
 
                     // One Process object is reused for every launch, and its StartInfo is reset
                     // before each Start.
@@ -714,7 +714,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
             catch (Exception ex)
             {
-                StaticLog.Log(MessageType.Failure, ex,
+                StaticLog.Log(MessageType.Error, ex,
                             "StateManager: Unknown error launching user applications");                                
             }
         }
@@ -795,7 +795,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                         if (slaves[i].ReaderName.Equals(reader.ReaderName))                         
                         {
                             slaves.RemoveAt(i);
-                            StaticLog.Log(MessageType.Success, "Card Reader located and removed from list: {0}", reader.ReaderName);
+                            StaticLog.Log(MessageType.Information, "Card Reader located and removed from list: {0}", reader.ReaderName);
                         }
                     }
                 }
@@ -829,13 +829,13 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
             else
             {
-                StaticLog.Log(MessageType.Failure, "StateManager: Card Reader Added, but there was a problem determining the detail.");
+                StaticLog.Log(MessageType.Error, "StateManager: Card Reader Added, but there was a problem determining the detail.");
             }
         }
 
         void SmartCard_CardInserted(object sender, CardRemoveEventArgs e)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCardInsertedEvent, "StateManagerCardInsertedEvent from SmartCard");
+            Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCardInserted, "StateManagerCardInsertedEvent from SmartCard");
 
             var reader = e.CardReader;
             if (reader != null)
@@ -988,7 +988,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                     slave.SmartCard.RemoveCertificatesFromPersonalStore();
                 }
 
-                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCardRemovedEvent, "StateManagerCardRemovedEvent from SmartCard");
+                Logger.LogData(TraceEventType.Verbose, EventId.StateManagerCardRemoved, "StateManagerCardRemovedEvent from SmartCard");
                 NotifyUserInDebug(ToolTipIcon.Info, UserInterfaceStrings.AppTitle, UserInterfaceStrings.SmartCardRemoved);
 
                 // Error, Passcode and SelectRole fall back to LoggedOff only when no card is still
@@ -1052,7 +1052,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
             catch (SmartCardException ex)
             {
-                Logger.LogData(EventId.StateManagerSmartCardException, "SmartCardExceptionoccurredduring WebAuthenticate", ex);
+                Logger.LogData(EventId.StateManagerPinEnteredSmartCardException, "SmartCardExceptionoccurredduring WebAuthenticate", ex);
                 string friendlyError = SmartCardReader.GetFriendlySCardError(ex.ErrorValue);
                 // When the smart card error code has no friendly text, the generic message is
                 // used.
@@ -1065,7 +1065,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
             catch (Exception ex)
             {
-                Logger.LogData(EventId.StateManagerGenericException, "Exceptionoccurredduring WebAuthenticate", ex);
+                Logger.LogData(EventId.StateManagerPinEnteredGeneralException, "Exceptionoccurredduring WebAuthenticate", ex);
                 ExecuteOnUi(pinForm, () => pinForm.ShowWithError(UserInterfaceStrings.SmartCardGenericProblem));
                 return;
             }
@@ -1095,7 +1095,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         private void KillAssociatedProcesses()
         {
             // The list is read at each logoff, so configuration changes apply without a restart.
-            var processNames = ConfigReader.GetStringArray(ConfigurationKeys.TerminationKillList);
+            var processNames = ConfigReader.GetStringArray(ConfigurationKeys.ProcessesToKill);
 
             if (processNames.Length > 0)
             {
@@ -1104,7 +1104,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
 
             // launch a process to unmount ephemeral resources
-            LaunchProcesses(ConfigReader.GetString(ConfigurationKeys.TerminationLauncherMethod), ConfigReader.GetString(ConfigurationKeys.TerminationLauncherTarget));
+            LaunchProcesses(ConfigReader.GetString(ConfigurationKeys.KillAppsType), ConfigReader.GetString(ConfigurationKeys.KillAppsPath));
         }
 
         private void KillAssociatedProcessesThread(object processNamesObj)
@@ -1127,7 +1127,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                     if (processNames == null)
                     {
                         // The message names the configuration key that supplies the kill list.
-                        Logger.LogData(TraceEventType.Verbose, EventId.StateManagerKillAssociatedProcessesFailedRegistry, "StateManagerKillAssociatedProcessescould not find a registry value for " + ConfigurationKeys.TerminationKillList);
+                        Logger.LogData(TraceEventType.Verbose, EventId.StateManagerKillAssociatedProcessesNoProcessList, "StateManagerKillAssociatedProcessescould not find a registry value for " + ConfigurationKeys.ProcessesToKill);
                         return;
                     }
                     Process[] processestoKill = GetProcessesToKill(processNames);        
@@ -1153,11 +1153,11 @@ namespace GARRADEX.PeldevioIdentityAgent
                             {
                                 if (p == null)
                                 {
-                                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesExceptionNull, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
+                                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesNullKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
                                 }
                                 else
                                 {
-                                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesException, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + p.ProcessName, ex);
+                                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + p.ProcessName, ex);
                                 }
                             }
                         }
@@ -1180,11 +1180,11 @@ namespace GARRADEX.PeldevioIdentityAgent
                         {
                             if (p == null)
                             {
-                                Logger.LogData(EventId.StateManagerKillAssociatedProcessesExceptionNull, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
+                                Logger.LogData(EventId.StateManagerKillAssociatedProcessesNullKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
                             }
                             else
                             {
-                                Logger.LogData(EventId.StateManagerKillAssociatedProcessesException, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + p.ProcessName, ex);
+                                Logger.LogData(EventId.StateManagerKillAssociatedProcessesKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + p.ProcessName, ex);
                             }
                         }
                     }
@@ -1220,11 +1220,11 @@ namespace GARRADEX.PeldevioIdentityAgent
                                 {
                                     if (processToKill == null)
                                     {
-                                        Logger.LogData(EventId.StateManagerKillAssociatedProcessesExceptionNull, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
+                                        Logger.LogData(EventId.StateManagerKillAssociatedProcessesNullKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to null process", ex);
                                     }
                                     else
                                     {
-                                        Logger.LogData(EventId.StateManagerKillAssociatedProcessesException, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + processToKill.ProcessName, ex);
+                                        Logger.LogData(EventId.StateManagerKillAssociatedProcessesKillError, "StateManagerKillAssociatedProcessesException occurred when attempting to kill process named: " + processToKill.ProcessName, ex);
                                     }
                                 }
                             }
@@ -1233,7 +1233,7 @@ namespace GARRADEX.PeldevioIdentityAgent
                 }
                 catch (Exception ex)
                 {
-                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesException, "StateManagerKillAssociatedProcessesException occurred when killing associated processes", ex);
+                    Logger.LogData(EventId.StateManagerKillAssociatedProcessesError, "StateManagerKillAssociatedProcessesException occurred when killing associated processes", ex);
                 }
             }
         }
@@ -1319,7 +1319,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             }
             catch (Exception ex)
             {
-                StaticLog.Log(MessageType.Failure, ex,
+                StaticLog.Log(MessageType.Error, ex,
                             "StateManager: Unknown error launching user applications");
             }
         }
@@ -1357,7 +1357,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             else
             {
                 //there is no control/form to invoke the action for us.                
-                Logger.LogData(TraceEventType.Error, EventId.StateManagerExecuteOnUiThreadFailedNoHandle, string.Format("Thereisno handle on the form {0}, so cannot invoke methods on it", formToInvokeOn.ToString()));                
+                Logger.LogData(TraceEventType.Error, EventId.StateManagerExecuteOnUiNoHandle, string.Format("Thereisno handle on the form {0}, so cannot invoke methods on it", formToInvokeOn.ToString()));                
             }
 
         }

@@ -6,9 +6,9 @@ using System.Threading;
 using System.Timers;
 using System.Windows.Forms;
 using GARRADEX.PeldevioCrossCutter;
-using GARRADEX.PeldevioCrossCutter.Logging;
+using static GARRADEX.PeldevioCrossCutter.Logging;
 using GARRADEX.SmartCardandCrypto;
-using GARRADEX.SmartCardandCrypto.SmartCardReader;
+using static GARRADEX.SmartCardandCrypto.SmartCardReader;
 using GARRADEX.SpineClient;
 using Timer = System.Timers.Timer;
 
@@ -32,7 +32,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         /// <summary>
         /// The config value is in seconds and the timer takes milliseconds, so 5 becomes 5000.
         /// </summary>
-        private int cardPollDefaultInterval = ConfigReader.GetInt32(ConfigurationKeys.CRCheckInterval) * 1000;
+        private int cardPollDefaultInterval = ConfigReader.GetInt32(ConfigurationKeys.CardRemovalCheckTimeOutInSeconds) * 1000;
         public SmartCardSigning SigningContext { get { return signingContext; } }
         public string CardSubject { get { string ret = null; if (SmartCard != null) { ret = certs.First().Subject; } return ret; } }
         public IEnumerable<string> AllThumbprints { get { return SmartCard.Thumbprints; } }
@@ -48,7 +48,7 @@ namespace GARRADEX.PeldevioIdentityAgent
             CardReader = cardReader;
             cardReader.CardRemoved += cardReader_CardRemoved;
             cardReader.CardInserted += cardReader_CardInserted;
-            isCardRemovalCheckEnabled = ConfigReader.GetBool(ConfigurationKeys.CRCheckEnabled);
+            isCardRemovalCheckEnabled = ConfigReader.GetBool(ConfigurationKeys.CardRemovalCheck);
         }
 
 #region Signing Context
@@ -227,16 +227,16 @@ namespace GARRADEX.PeldevioIdentityAgent
                     cardPollTimer.Interval = cardPollDefaultInterval; //Restore interval, if previous change (suspended).
                 }
 
-                StaticLog.Log(MessageType.Debug, "CardSlave: polling for card on reader {0}", ReaderName);
+                StaticLog.Log(MessageType.Verbose, "CardSlave: polling for card on reader {0}", ReaderName);
                 //Test here that we still have a valid signing context; otherwise issue a hardware removed event.
                 //This can happen if the readers Smartcard is changed, with no removal event from the reader.
 
-                if (CardReader.CurrentState == EventType.Present)
+                if (CardReader.CurrentState == EventType.CardInserted)
                 {
                     var ctxt = GetCardSigner();
                     if (ctxt == null)
                     {
-                        StaticLog.Log(MessageType.Debug, "CardSlave: Context is null on reader {0}",ReaderName);
+                        StaticLog.Log(MessageType.Verbose, "CardSlave: Context is null on reader {0}",ReaderName);
                         RaiseCardRemovedEvent(CardRemoveEventArgs.RemovalTypeEnum.SoftwareDetected);
                     }
                     else
@@ -244,12 +244,12 @@ namespace GARRADEX.PeldevioIdentityAgent
                         int checkResult = signingContext.CheckCert(ctxt, authenticatedCertSubject);
                         if (checkResult.Equals(-1))
                         {
-                            StaticLog.Log(MessageType.Debug, "CardSlave: Context is different on reader {0}",ReaderName);
+                            StaticLog.Log(MessageType.Verbose, "CardSlave: Context is different on reader {0}",ReaderName);
                             RaiseCardRemovedEvent(CardRemoveEventArgs.RemovalTypeEnum.SoftwareDetected);
                         }
                         else if (checkResult.Equals(1))
                         {
-                            StaticLog.Log(MessageType.Debug, "CardSlave: Card update detected on reader {0}", ReaderName);
+                            StaticLog.Log(MessageType.Verbose, "CardSlave: Card update detected on reader {0}", ReaderName);
 
                             SuspendCardChecker();
                         }
@@ -324,7 +324,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         /// </summary>
         internal void SuspendCardChecker()
         {
-            StaticLog.Log(MessageType.Debug, "CardSlave: Card checker suspended for 15 minutes on reader {0}", ReaderName);
+            StaticLog.Log(MessageType.Verbose, "CardSlave: Card checker suspended for 15 minutes on reader {0}", ReaderName);
 
             //Extend timer to 15 min blocking further checking!
             cardPollTimer.Interval = 15*60*1000.0; //15 min window for user to change smartcard.
@@ -344,7 +344,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
                 if (setRoleResponse.HasLaunchUri)
                 {
-                    StateManager.LaunchURI(setRoleResponse.LaunchUri, ConfigurationKeys.LaunchUrlAfterSetRoleStatus);
+                    StateManager.LaunchURI(setRoleResponse.LaunchUri, ConfigurationKeys.LaunchURIPathDefault);
                 }
             }
             StateManager.CurrentState = StateManagerState.LoggedOn;
@@ -359,7 +359,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         {
             if (StateManager.ticketManager.Ticket != null)
             {
-                Logger.LogData(TraceEventType.Information, EventId.SPT_SMARTCARD_REMOVED_USER_LOGGED_OFF, ReaderName);
+                Logger.LogData(TraceEventType.Information, EventId.CardSlaveLogoff, ReaderName);
                 try
                 {
                     spineClient.LogOff(StateManager.ticketManager.Ticket.Ticket, StateManager.uid);
@@ -377,7 +377,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         private void StopCardCheckTimer()
         {
-            StaticLog.Log(MessageType.Debug, "CardSlave: polling timer stopped on reader {0}", ReaderName);
+            StaticLog.Log(MessageType.Verbose, "CardSlave: polling timer stopped on reader {0}", ReaderName);
 
             cardPollTimer.Enabled = false;
         }

@@ -50,19 +50,19 @@ namespace GARRADEX.PeldevioIdentityAgent
             // static, so all TicketManager objects share one sequence, and the first call returns
             // 1.
             int instance = System.Threading.Interlocked.Increment(ref ticketApiInstance);
-            Logger.LogData(TraceEventType.Verbose, EventId.Initialize, string.Format(CultureInfo.InvariantCulture, "Allocatedinstance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerInitialize, string.Format(CultureInfo.InvariantCulture, "Allocatedinstance {0}", instance));
             return new ApiResult { ResultCode = ResultCode.Success, ReturnValue = instance };
         }
 
         public TicketResult GetTicket(uint instance)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
             AuthNTicket ticketLocal = ticket;
             if (ticketLocal == null)
             {
                 // we don't have a ticket - ask for one
                 ticketReceivedEvent.Reset();
-                Logger.LogData(TraceEventType.Verbose, EventId.GetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - no ticket available, requesting a new ticket", instance));
+                Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - no ticket available, requesting a new ticket", instance));
                 // The event was reset just above, so WaitOne returns only after the Ticket setter
                 // runs again.
                 if (RequestTicket != null)
@@ -77,10 +77,10 @@ namespace GARRADEX.PeldevioIdentityAgent
             ticketLocal = ticket;
             if (ticketLocal == null)
             {
-                Logger.LogData(TraceEventType.Verbose, EventId.GetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - requesting a new ticket failed", instance));
+                Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - requesting a new ticket failed", instance));
                 return new TicketResult { ResultCode = unchecked((ResultCode)0x80100009) };
             }
-            Logger.LogData(TraceEventType.Verbose, EventId.GetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - result {1}", instance, ticketLocal.LastError));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0} - result {1}", instance, ticketLocal.LastError));
             // The ticket is passed out only when LastError is Success. Otherwise the caller gets
             // the error code alone.
             return new TicketResult { ResultCode = ticketLocal.LastError, Ticket = ticketLocal.LastError == ResultCode.Success ? ticketLocal.Ticket : null };
@@ -92,7 +92,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         /// </summary>
         public TicketResult GetTicketNoAuth(uint instance)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GetTicketNoAuth, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetTicketNoAuth, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
             AuthNTicket ticketLocal = ticket;
             if (ticketLocal == null)
             {
@@ -103,7 +103,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         public TicketResult GetNewTicket(uint instance)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GetNewTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetNewTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
             // Going through the setter also signals the event, so a caller already waiting in
             // GetTicket wakes and finds null. The GetTicket call below then asks for a fresh
             // ticket.
@@ -119,7 +119,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         public ApiResult DestroyTicket(uint instance)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.DestroyTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerDestroyTicket, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
 
             // there's no point requesting a new ticket when the user has logged off
             if (Logoff != null)
@@ -133,7 +133,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         public ApiResult Finalize(uint instance)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.TicketFinalize, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerFinalize, string.Format(CultureInfo.InvariantCulture, "Instance {0}", instance));
             // The instance counter is not decremented, so instance numbers are never handed out
             // again.
             return new ApiResult { ResultCode = ResultCode.Success };
@@ -141,7 +141,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         public ApiResult GetGAVersion(uint instance, int componentType)
         {
-            Logger.LogData(TraceEventType.Verbose, EventId.GetGAVersion, string.Format(CultureInfo.InvariantCulture, "Instance {0}, ProductType {1}", instance, componentType));
+            Logger.LogData(TraceEventType.Verbose, EventId.TicketManagerGetGAVersion, string.Format(CultureInfo.InvariantCulture, "Instance {0}, ProductType {1}", instance, componentType));
 
             // we can't do much more than pretend to be something that works, so version 1 it is
             return new ApiResult { ResultCode = ResultCode.Success, ReturnValue = 1 };

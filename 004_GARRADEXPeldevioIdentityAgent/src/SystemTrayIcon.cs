@@ -1,0 +1,12 @@
+namespace GARRADEX.PeldevioIdentityAgent
+{
+    /// <summary>
+    /// The tray icon's states.
+    /// </summary>
+    public enum SystemTrayIcon
+    {
+        Connected,
+        NotConnected,
+        Error
+    }
+}
