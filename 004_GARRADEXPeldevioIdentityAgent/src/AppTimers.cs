@@ -66,8 +66,8 @@ namespace GARRADEX.PeldevioIdentityAgent
     {
       this.timer = new Timer();
       this.timer.Elapsed += this.Timer_Elapsed;
-      // System.Timers.Timer rejects a zero or negative interval, so IdleTimeSleepInterval must be
-      // positive.
+      // System.Timers.Timer rejects a zero or negative interval, so IdleSleepIntervalInSeconds
+      // must be positive.
       this.timer.Interval = this.IdleSleepInterval.TotalMilliseconds;
       this.timer.Enabled = true;
 

@@ -93,7 +93,8 @@ namespace GARRADEX.PeldevioIdentityAgent
         // show card healing results if applicable
         this.StateManager.ApplicationInitiated = false;
 
-        // Heal runs only when RepairPIV is configured, and only while pinSecure is still set.
+        // Heal runs only when CardHealingEnabled is configured, and only while pinSecure is still
+        // set.
         if (ConfigReader.GetBool(ConfigurationKeys.CardHealingEnabled))
           StartCardHeal();
       }
@@ -412,7 +413,7 @@ namespace GARRADEX.PeldevioIdentityAgent
           if (jobSelectDetails.validateResponse.JobRoles.Count() == 0) {
             SetRole(null);
 
-            // With an empty role list the session continues on a null role unless NoJobTitlesAllow
+            // With an empty role list the session continues on a null role unless NoRolesLogoff
             // is true.
             if (ConfigReader.GetBool(ConfigurationKeys.NoRolesLogoff)) {
               this.StateManager.LogOff(true, true);

@@ -104,7 +104,7 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         /// <summary>
         /// Setting Checked raises CheckedChanged only when the value changes, and that handler
-        /// writes the same value back to PersistPIN.
+        /// writes the same value back to PersistenceCredentials.
         /// </summary>
         private void SetPersistanceMode()
         {
