@@ -32,15 +32,26 @@ namespace GARRADEX.PeldevioIdentityAgent
 
         private delegate void ShowLogOffMenuItemDelegate();
         private delegate void HideLogOffMenuItemDelegate();
+        private delegate void NotifyUserDelegate(ToolTipIcon icon, string title, string description);
 
+        /// <summary>
+        /// Card events call this from reader threads; the balloon is shown on the UI thread, whose
+        /// message loop paints and closes it.
+        /// </summary>
         public void NotifyUser(ToolTipIcon icon, string title, string description)
         {
-            UpdateBalloon(icon, title, description);
+            if (cmsNotificationMenuItems.InvokeRequired)
+                cmsNotificationMenuItems.Invoke(new NotifyUserDelegate(NotifyUser), icon, title, description);
+            else
+                UpdateBalloon(icon, title, description);
         }
 
         public NotificationArea()
         {
             InitializeComponent();
+            // The menu's handle ties it to the creating (UI) thread, so InvokeRequired is true on
+            // other threads.
+            IntPtr handle = cmsNotificationMenuItems.Handle;
             // Logoff stays hidden until SetRole shows it after a login.
             HideLogOffMenuItem();
         }
