@@ -95,7 +95,8 @@ namespace GARRADEX.PeldevioIdentityAgent
     /// </summary>
     public void ReStart()
     {
-      // Only the first call starts a timer. Later calls leave its running state unchanged.
+      // The first call creates and starts the timer; later calls start it again if the idle
+      // period stopped it.
       if (this.timer == null)
       {
         this.Start();
@@ -103,6 +104,7 @@ namespace GARRADEX.PeldevioIdentityAgent
       }
 
       this.timerIntervals = 0;
+      this.timer.Start();
     }   
 
     /// <summary>

@@ -1010,6 +1010,8 @@ namespace GARRADEX.PeldevioIdentityAgent
             // The state changes before the balloon and application launch, so a failing launch
             // cannot leave the manager short of LoggedOn.
             CurrentState = StateManagerState.LoggedOn;
+            // The idle period may have stopped the inactivity timer; each logon starts it again.
+            inactivityTimer.ReStart();
             
             ToolTipIcon toolTipIcon = ToolTipIcon.Info;
             string strMsg;

@@ -48,7 +48,7 @@ namespace AgentTests
             Directory.Delete(readerDir, true);
         }
 
-        static void WaitFor(Func<bool> condition)
+        internal static void WaitFor(Func<bool> condition)
         {
             var watch = Stopwatch.StartNew();
             while (!condition())
@@ -151,6 +151,39 @@ namespace AgentTests
             foreach (var key in new[] { UserInterfaceStrings.StatusFormUserName, UserInterfaceStrings.StatusFormOrganisation, UserInterfaceStrings.StatusFormRole, UserInterfaceStrings.StatusFormLogonTime, UserInterfaceStrings.StatusFormExpiryTime })
                 Assert.Equal(UserInterfaceStrings.StatusFormNotLoggedIn, rows[key]);
             Assert.Equal(8, rows.Count);
+        }
+    }
+
+    public class IdleLogoffTests
+    {
+        /// <summary>
+        /// The Xvfb display under tests/run gets no input, so its idle time grows by itself.
+        /// </summary>
+        [Fact]
+        public void EveryLogonIsLoggedOffAfterAnIdleSpellNotOnlyTheFirst()
+        {
+            Logger.Initialise();
+            ConfigReader.Set(ConfigurationKeys.IdleWaitPeriodInSeconds, "1");
+            ConfigReader.Set(ConfigurationKeys.IdleSleepIntervalInSeconds, "1");
+            var ticketManager = new TicketManager();
+            var stateManager = new StateManager(new RecordingPinForm(), new SelectRoleForm(), new RecordingTray(), new ProgressForm(), new SmartCardExpiry(), new NamedPipeServer(ticketManager), ticketManager, null);
+            using (var user = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DefaultSettings.AgentUserKey, true))
+                foreach (var key in new[] { ConfigurationKeys.IdleWaitPeriodInSeconds, ConfigurationKeys.IdleSleepIntervalInSeconds })
+                    user.DeleteValue(key.ToString());
+            try
+            {
+                stateManager.Start();
+                var slave = (StateManagerCardSlave)stateManager.CardSlaveFactory(new SmartCardReader("Reader A"));
+                for (int logon = 0; logon < 2; logon++)
+                {
+                    slave.ehLoggedIn(slave, new LoggedInEventArgs(null, null, "Test User", "uid", false, null));
+                    StateManagerTests.WaitFor(() => stateManager.CurrentState == StateManagerState.LoggedOff);
+                }
+            }
+            finally
+            {
+                stateManager.Dispose();
+            }
         }
     }
 
