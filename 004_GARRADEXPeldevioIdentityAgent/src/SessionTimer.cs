@@ -47,8 +47,7 @@ namespace GARRADEX.PeldevioIdentityAgent
         }
 
         void timer_Elapsed(object sender, ElapsedEventArgs e) {
-            // Compared with DateTime.Now, so expiryTime is read as local time.
-            if (DateTime.Now > _expiryTime) {
+            if (DateTime.UtcNow > _expiryTime) {
                 Logger.LogData(TraceEventType.Information, EventId.SessionElapsed, string.Format("Session has expired at : {0}", _expiryTime.ToLocalTime().ToString("F", Constants.DateFormatProvider)));
                 timer.Stop();
                 if (SessionExpired != null) {
