@@ -73,9 +73,8 @@ namespace GARRADEX.SpineClient
             Logger.LogData(TraceEventType.Verbose, EventId.WebPostRequest, "Http POST url: " + uri);
             HttpWebRequest request = WebRequest.Create(uri) as HttpWebRequest;
             request.Method = "POST";
-            // This counts characters, but StreamWriter writes UTF-8 bytes. The body must stay
-            // single-byte in UTF-8 for the length to match what is sent.
-            request.ContentLength = postData.Length;
+            // StreamWriter writes UTF-8, so the length is the body's UTF-8 byte count.
+            request.ContentLength = Encoding.UTF8.GetByteCount(postData);
 
             //Constructing the userAgent using the GAC Version
             request.UserAgent = GenerateUserAgent();

@@ -46,7 +46,7 @@ namespace AgentTests
             ConfigReader.Set(ConfigurationKeys.RoleSelectionGETPOSTURL, root + "/saml/RoleSelectionGP.jsp");
             ConfigReader.Set(ConfigurationKeys.LogoffPOSTURL, root + "/login/authlogout");
 
-            Openssl("req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -days 2 -subj \"/O=Test Trust/CN=555123456789\"");
+            Openssl("req -x509 -newkey rsa:2048 -nodes -utf8 -keyout k.pem -out c.pem -days 2 -subj \"/O=Test Trust/CN=Zoë Ångström\"");
             Openssl("pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -inkey k.pem -in c.pem -out c.pfx -passout pass:test");
             Certificate = new X509Certificate2(Path.Combine(folder, "c.pfx"), "test");
         }
@@ -99,9 +99,9 @@ namespace AgentTests
             string uid;
             ValidateResponse response = LogOn(challenge => challenge, out uid);
 
-            Assert.Equal("555123456789", uid);
+            Assert.Equal("Zoë Ångström", uid);
             Assert.Equal("", response.ErrorCode);
-            Assert.Equal("555123456789", response.Cn);
+            Assert.Equal("Zoë Ångström", response.Cn);
             Assert.NotEqual("", Unprotect(response.EncryptedSsoTicket));
             Assert.InRange(response.ExpiryTime, DateTime.UtcNow.AddMinutes(479), DateTime.UtcNow.AddMinutes(480));
             Assert.Equal(new[] { "R1", "R2" }, response.JobRoles.Select(r => r.Id));
