@@ -848,7 +848,11 @@ namespace GARRADEX.SmartCardandCrypto
                 byte[] sAttr = new byte[0];
                 IntPtr pcbAttrLen = IntPtr.Zero;
 
-                SCard.SCardGetAttrib(hSC, (uint)SCard.SCard_Attr_VendorIfdSerialNo.SCARD_ATTR_VENDOR_IFD_SERIAL_NO, sAttr, ref pcbAttrLen);
+                // The first call gives the length, the second the serial number.
+                SCard.SCardGetAttrib(cardHandle, (uint)SCard.SCard_Attr_VendorIfdSerialNo.SCARD_ATTR_VENDOR_IFD_SERIAL_NO, sAttr, ref pcbAttrLen);
+                sAttr = new byte[pcbAttrLen.ToInt32()];
+                if (SCard.SCardGetAttrib(cardHandle, (uint)SCard.SCard_Attr_VendorIfdSerialNo.SCARD_ATTR_VENDOR_IFD_SERIAL_NO, sAttr, ref pcbAttrLen) == SCard.SCardErrors.SCARD_S_SUCCESS)
+                    return Encoding.ASCII.GetString(sAttr, 0, pcbAttrLen.ToInt32()).TrimEnd('\0');
             }
             return string.Empty;
         }

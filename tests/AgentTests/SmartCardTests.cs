@@ -112,6 +112,7 @@ namespace AgentTests
             {
                 reader.StartListening();
                 Assert.Equal(SmartCardReader.EventType.CardInserted, reader.CurrentState);
+                Assert.Equal(name, reader.GetSerialNumber());
                 new Thread(reader.Listen) { IsBackground = true }.Start();
                 events.WaitFor("CardInserted:" + name, 10);
                 File.Delete(Path.Combine(folder, "card"));
