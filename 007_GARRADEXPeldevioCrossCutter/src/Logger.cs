@@ -87,9 +87,8 @@ namespace GARRADEX.PeldevioCrossCutter
             // Does nothing before Initialise. The id is never written by this overload.
             if (enabled)
             {
-                // "Error occurred: " has no placeholder, so Logging.Log appends ": {0}" and data
-                // appears after the message.
-                log.Log(MessageType.Error, ex, "Error occurred: ", data);
+                // data appears after "Error occurred: ".
+                log.Log(MessageType.Error, ex, "Error occurred: {0}", data);
             }
         }
 

@@ -208,6 +208,7 @@ namespace GARRADEX.PeldevioCrossCutter
         /// <param name="items">Items inserted using &#123;0&#125;, &#123;1&#125; notation with C# string formatting rules</param>
         public void Log(MessageType type, Exception exception, string message, params object[] items)
         {
+            if (items != null && items.Length > 0) message = string.Format(message, items);
             // The short form (message plus exception text) is used only when neither sink is at
             // Trace or Information and the type is not Error. Otherwise the full type, message and
             // stack trace are logged.

@@ -71,6 +71,8 @@ namespace AgentTests
             Logger.Initialise();
             Logger.LogData(System.Diagnostics.TraceEventType.Warning, EventId.SessionElapsed, "initialised");
             Assert.Contains("Warning: SessionElapsed: initialised", File.ReadAllText(file));
+            Logger.LogData(EventId.SessionElapsed, "WaitForConnection failed", new InvalidOperationException());
+            Assert.Contains("Error: Error occurred: WaitForConnection failed", File.ReadAllText(file));
         }
 
         [Fact]
